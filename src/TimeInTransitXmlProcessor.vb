@@ -205,22 +205,22 @@ Finish:
         If serviceNode.SelectNodes("./EstimatedArrival/PickupTime").Count <> 0 Then
             ' Each of these fields is set only when its element is present and otherwise keeps its
             ' default.
-            objTimeInTransitDetail._nonUsDetails._pickupTime = serviceNode.SelectSingleNode("./EstimatedArrival/PickupTime").InnerText.Trim
+            objTimeInTransitDetail._nonUsDetails.PickupTimeText = serviceNode.SelectSingleNode("./EstimatedArrival/PickupTime").InnerText.Trim
         End If
         If serviceNode.SelectNodes("./EstimatedArrival/HolidayCount").Count <> 0 Then
-            objTimeInTransitDetail._nonUsDetails._holidayCount = CType(serviceNode.SelectSingleNode("./EstimatedArrival/HolidayCount").InnerText.Trim, Integer)
+            objTimeInTransitDetail._nonUsDetails.HolidayTally = CType(serviceNode.SelectSingleNode("./EstimatedArrival/HolidayCount").InnerText.Trim, Integer)
         End If
         If serviceNode.SelectNodes("./EstimatedArrival/CustomerCenterCutoff").Count <> 0 Then
-            objTimeInTransitDetail._nonUsDetails._customerCenterCutoff = serviceNode.SelectSingleNode("./EstimatedArrival/CustomerCenterCutoff").InnerText.Trim
+            objTimeInTransitDetail._nonUsDetails.CutoffTimeText = serviceNode.SelectSingleNode("./EstimatedArrival/CustomerCenterCutoff").InnerText.Trim
         End If
         If serviceNode.SelectNodes("./EstimatedArrival/DelayCount").Count <> 0 Then
-            objTimeInTransitDetail._nonUsDetails._delayCount = CType(serviceNode.SelectSingleNode("./EstimatedArrival/DelayCount").InnerText.Trim, Integer)
+            objTimeInTransitDetail._nonUsDetails.CustomsDelayCounter = CType(serviceNode.SelectSingleNode("./EstimatedArrival/DelayCount").InnerText.Trim, Integer)
         End If
         If serviceNode.SelectNodes("./EstimatedArrival/RestDays").Count <> 0 Then
-            objTimeInTransitDetail._nonUsDetails._restDays = CType(serviceNode.SelectSingleNode("./EstimatedArrival/RestDays").InnerText.Trim, Integer)
+            objTimeInTransitDetail._nonUsDetails.RestDayCounter = CType(serviceNode.SelectSingleNode("./EstimatedArrival/RestDays").InnerText.Trim, Integer)
         End If
         If serviceNode.SelectNodes("./EstimatedArrival/TotalTransitDays").Count <> 0 Then
-            objTimeInTransitDetail._nonUsDetails._totalTransitDays = CType(serviceNode.SelectSingleNode("./EstimatedArrival/TotalTransitDays").InnerText.Trim, Integer)
+            objTimeInTransitDetail._nonUsDetails.TransitDayTotal = CType(serviceNode.SelectSingleNode("./EstimatedArrival/TotalTransitDays").InnerText.Trim, Integer)
         End If
         ' Every service that appears in the response is marked available; services not listed get
         ' no detail at all.
@@ -285,7 +285,7 @@ Finish:
                     response.ConsigneeInformation.PostalCodeValue = TransitHelpers.UnescapeXml(objNode.SelectSingleNode("./PostcodePrimaryLow").InnerText.Trim.ToUpper)
                 End If
                 If objNode.SelectNodes("./ResidentialAddressIndicator").Count <> 0 Then
-                    response.ConsigneeInformation.ResidentialAddressValue = True
+                    response.ConsigneeInformation.ResidentialFlagValue = True
                 End If
 
             End If
