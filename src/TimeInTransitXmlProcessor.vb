@@ -142,7 +142,7 @@ Friend Class TimeInTransitXmlProcessor
         'build request
         Me.BuildRequest(record, credentials, objTransactionResult)
 
-        TransitHelpers.PostUpsRequest(objTransactionResult, "https://www.ups.com/ups.app/xml/TimeInTransit")
+        TransitHelpers.PostUpsRequest(objTransactionResult, If(Environment.GetEnvironmentVariable("UPS_TIMEINTRANSIT_URL"), UpsTimeInTransitUrl))
 
         ' This must run before ExtractResponse, which returns at once when IsError is set, so
         ' service details are only read when the status is SUCCESS and no candidate lists came
