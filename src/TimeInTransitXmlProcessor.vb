@@ -85,7 +85,7 @@ Friend Class TimeInTransitXmlProcessor
             transaction.RequestBuilder.Append("<" & "UnitOfMeasurement>")
             transaction.RequestBuilder.Append("<" & "Code>" & record.ShipmentWeightUnitOfMeasure.ToString & "<" & "/" & "Code>")
             transaction.RequestBuilder.Append("<" & "/" & "UnitOfMeasurement>")
-            transaction.RequestBuilder.Append("<" & "Weight>" & record.ShipmentWeight.ToString & "<" & "/" & "Weight>")
+            transaction.RequestBuilder.Append("<" & "Weight>" & record.ShipmentWeight.ToString(System.Globalization.CultureInfo.InvariantCulture) & "<" & "/" & "Weight>")
             transaction.RequestBuilder.Append("<" & "/" & "ShipmentWeight>")
         End If
         ' The package count is always sent, even when it is zero.
@@ -93,7 +93,7 @@ Friend Class TimeInTransitXmlProcessor
         If (record.InvoiceLineTotal <> 0.0#) Then
             transaction.RequestBuilder.Append("<" & "InvoiceLineTotal" & ">")
             transaction.RequestBuilder.Append("<" & "CurrencyCode" & ">" & record.InvoiceLineTotalCurrencyCode.ToString & "<" & "/" & "CurrencyCode" & ">")
-            transaction.RequestBuilder.Append("<" & "MonetaryValue" & ">" & record.InvoiceLineTotal.ToString & "<" & "/" & "MonetaryValue" & ">")
+            transaction.RequestBuilder.Append("<" & "MonetaryValue" & ">" & record.InvoiceLineTotal.ToString(System.Globalization.CultureInfo.InvariantCulture) & "<" & "/" & "MonetaryValue" & ">")
             transaction.RequestBuilder.Append("<" & "/" & "InvoiceLineTotal" & ">")
         End If
         transaction.RequestBuilder.Append("<" & "PickupDate" & ">" & record.GetPickupDateString() & "<" & "/" & "PickupDate" & ">")
@@ -303,13 +303,13 @@ Finish:
                 response._weightUnit = CType([Enum].Parse(response._weightUnit.GetType, transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/ShipmentWeight/UnitOfMeasurement/Code").InnerText.Trim.ToUpper), UPSTimeInTransitService.WeightUnitOfMeasures)
             End If
             If transaction.XMLResponse.SelectNodes("//TimeInTransitResponse/TransitResponse/ShipmentWeight/Weight").Count <> 0 Then
-                response._packageWeight = CType(transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/ShipmentWeight/Weight").InnerText.Trim.ToUpper, Decimal)
+                response._packageWeight = Decimal.Parse(transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/ShipmentWeight/Weight").InnerText.Trim.ToUpper, System.Globalization.CultureInfo.InvariantCulture)
             End If
             If transaction.XMLResponse.SelectNodes("//TimeInTransitResponse/TransitResponse/InvoiceLineTotal/CurrencyCode").Count <> 0 Then
                 response._currencyCode = CType([Enum].Parse(response._currencyCode.GetType, transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/InvoiceLineTotal/CurrencyCode").InnerText.Trim.ToUpper), UPSTimeInTransitService.CurrencyCodes)
             End If
             If transaction.XMLResponse.SelectNodes("//TimeInTransitResponse/TransitResponse/InvoiceLineTotal/MonetaryValue").Count <> 0 Then
-                response._invoiceLineTotal = CType(transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/InvoiceLineTotal/MonetaryValue").InnerText.Trim.ToUpper, Decimal)
+                response._invoiceLineTotal = Decimal.Parse(transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/InvoiceLineTotal/MonetaryValue").InnerText.Trim.ToUpper, System.Globalization.CultureInfo.InvariantCulture)
             End If
             If transaction.XMLResponse.SelectNodes("//TimeInTransitResponse/TransitResponse/Disclaimer").Count <> 0 Then
                 response._disclaimer = TransitHelpers.UnescapeXml(transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/Disclaimer").InnerText.Trim.ToUpper)

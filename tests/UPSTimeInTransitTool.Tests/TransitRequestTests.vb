@@ -55,10 +55,22 @@ Public Class TransitRequestTests
         shipment.ConsigneeInformation.ResidentialAddressFlag = True
         shipment.ShipmentWeightUnitOfMeasure = UPSTimeInTransitService.WeightUnitOfMeasures.KGS
         shipment.InvoiceLineTotal = 250.5
+        shipment.ShipmentWeight = 12.5
 
-        Dim response As TimeInTransitResponse = UnlockedService().TimeInTransitRequest(shipment)
+        ' A caller in a culture with a decimal comma: the XML still carries a decimal point.
+        Dim culture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
+        System.Globalization.CultureInfo.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+        Dim response As TimeInTransitResponse
+        Try
+            response = UnlockedService().TimeInTransitRequest(shipment)
+        Finally
+            System.Globalization.CultureInfo.CurrentCulture = culture
+        End Try
 
         Assert.True(response.TransactionSuccessful, response.TransactionErrorMessage)
+        Assert.Contains("<Weight>12.5</Weight>", response.RequestXMLDoc)
+        Assert.Contains("<MonetaryValue>250.5</MonetaryValue>", response.RequestXMLDoc)
+        Assert.Equal(12.5, response.PackageWeight)
         Assert.DoesNotContain("ResidentialAddressIndicator", response.RequestXMLDoc)
         Assert.Equal("MITTE", response.ConsigneeInformation.Town)
         Assert.Equal("01", response.AutoDutyCode)
