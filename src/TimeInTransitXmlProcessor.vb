@@ -240,8 +240,6 @@ Finish:
 
             '*SHIP FROM ADDRESS
             Dim objNode As XmlNode
-            ' If the ship-from address node is missing, the consignee block below is skipped as
-            ' well, since it runs on the same objNode check.
             objNode = transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/TransitFrom/AddressArtifactFormat")
             If Not IsNothing(objNode) Then
                 If objNode.SelectNodes("./PoliticalDivision3").Count <> 0 Then
@@ -264,8 +262,8 @@ Finish:
                 End If
             End If
             '*CONSIGNEE ADDRESS
+            objNode = transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/TransitTo/AddressArtifactFormat")
             If Not IsNothing(objNode) Then
-                objNode = transaction.XMLResponse.SelectSingleNode("//TimeInTransitResponse/TransitResponse/TransitTo/AddressArtifactFormat")
                 If objNode.SelectNodes("./PoliticalDivision3").Count <> 0 Then
                     response.ConsigneeInformation.TownName = TransitHelpers.UnescapeXml(objNode.SelectSingleNode("./PoliticalDivision3").InnerText.Trim.ToUpper)
                 End If
