@@ -315,11 +315,12 @@ Friend Module TransitHelpers
                     request.Proxy = proxyServer
                 End If
                 Dim reader As StreamReader = New StreamReader(request.GetResponse().GetResponseStream())
+                Dim responseText As String = reader.ReadToEnd()
+                reader.Close()
                 ' Clearing the resolver keeps LoadXml from fetching external DTDs or entities
                 ' named in the response.
                 transaction.XMLResponse.XmlResolver = Nothing
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
-                reader.Close()
+                transaction.XMLResponse.LoadXml(responseText)
             Catch ex As Exception
                 ' Any failure, including a timeout or malformed XML, sets IsError and leaves an
                 ' empty document, so callers never see a partly loaded response.
@@ -365,9 +366,10 @@ Friend Module TransitHelpers
                 writer.Write(transaction.RequestBuilder.ToString())
                 writer.Close()
                 Dim reader As StreamReader = New StreamReader(request.GetResponse().GetResponseStream())
-                transaction.XMLResponse.XmlResolver = Nothing
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
+                Dim responseText As String = reader.ReadToEnd()
                 reader.Close()
+                transaction.XMLResponse.XmlResolver = Nothing
+                transaction.XMLResponse.LoadXml(responseText)
             Catch ex As Exception
                 transaction.IsError = True
                 transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH UPS"
@@ -406,9 +408,10 @@ Friend Module TransitHelpers
                 writer.Write(transaction.RequestBuilder.ToString())
                 writer.Close()
                 Dim reader As StreamReader = New StreamReader(request.GetResponse().GetResponseStream())
-                transaction.XMLResponse.XmlResolver = Nothing
-                transaction.XMLResponse.LoadXml(reader.ReadToEnd())
+                Dim responseText As String = reader.ReadToEnd()
                 reader.Close()
+                transaction.XMLResponse.XmlResolver = Nothing
+                transaction.XMLResponse.LoadXml(responseText)
             Catch ex As Exception
                 transaction.IsError = True
                 transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
@@ -433,11 +436,11 @@ Friend Module TransitHelpers
         End If
         ' Only the five predefined entities are decoded, and numeric character references are left
         ' as they are. Nothing gives an empty string.
-        convert = convert.Replace("&amp;", "&")
         convert = convert.Replace("&lt;", "<")
         convert = convert.Replace("&gt;", ">")
         convert = convert.Replace("&apos;", "'")
         convert = convert.Replace("&quot;", """")
+        convert = convert.Replace("&amp;", "&")
         Return convert
 
 
