@@ -4,8 +4,6 @@
 ''' </summary>
 Public Class ServiceChecksTests
 
-    Private Shared ReadOnly Monday As New Date(2026, 12, 14)
-
     <Fact>
     Public Sub LockedServiceRefusesKeysAndRequests()
         Dim service As UPSTimeInTransitService = NewService()

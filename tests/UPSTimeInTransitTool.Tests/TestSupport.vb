@@ -47,6 +47,8 @@ End Class
 
 Friend Module TestSupport
 
+    Friend ReadOnly Monday As New Date(2026, 12, 14)
+
     Friend Function NewService(Optional ByVal password As String = ServerFixture.Password) As UPSTimeInTransitService
         Dim service As New UPSTimeInTransitService
         service.UPSAccessLicenseNumber = ServerFixture.AccessLicenseNumber

@@ -4,7 +4,6 @@
 <Collection("UPS server")>
 Public Class TransitRequestTests
 
-    Private Shared ReadOnly Monday As New Date(2026, 12, 14)
     Private ReadOnly server As ServerFixture
 
     Public Sub New(ByVal server As ServerFixture)
