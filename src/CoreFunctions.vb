@@ -12,23 +12,23 @@ Imports System.Xml.XPath
 ''' </summary>
 ''' <remarks></remarks>
 Friend Class ProxySettings
-    Private format_Enabled As Boolean = False
-    Private format_ProxyID As String = ""
-    Private format_ProxyPassword As String = ""
-    Private format_ProxyDomain As String = ""
-    Private format_ProxyAddress As String = ""
-    Private format_ProxyPort As Integer = 0
+    Private _proxyEnabled As Boolean = False
+    Private _proxyID As String = ""
+    Private _proxyPassword As String = ""
+    Private _proxyDomain As String = ""
+    Private _proxyAddress As String = ""
+    Private _proxyPort As Integer = 0
     ''' <exclude/>
     Friend Function ValidateProxy(ByRef ErrorMessage As String) As Boolean
         ' A disabled proxy always validates. Domain and port are never required.
-        If format_Enabled = False Then
+        If _proxyEnabled = False Then
             Return True
         End If
-        If format_ProxyID = "" Then
+        If _proxyID = "" Then
             ErrorMessage = "Proxy ID is required when proxy is enabled"
-        ElseIf format_ProxyPassword = "" Then
+        ElseIf _proxyPassword = "" Then
             ErrorMessage = "Proxy Password is required when proxy is enabled"
-        ElseIf format_ProxyAddress = "" Then
+        ElseIf _proxyAddress = "" Then
             ErrorMessage = "Proxy Address is required"
         Else
             Return True
@@ -45,13 +45,13 @@ Friend Class ProxySettings
     ''' <remarks></remarks>
     Public Property ProxyPort() As Integer
         Get
-            Return format_ProxyPort
+            Return _proxyPort
         End Get
         Set(ByVal Value As Integer)
 
             ' Negative ports are ignored and the previous value is kept.
             If Not IsNothing(Value) AndAlso Value >= 0 Then
-                format_ProxyPort = Value
+                _proxyPort = Value
             End If
         End Set
     End Property
@@ -64,11 +64,11 @@ Friend Class ProxySettings
     ''' <remarks></remarks>
     Public Property ProxyAddress() As String
         Get
-            Return format_ProxyAddress
+            Return _proxyAddress
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_ProxyAddress = Value.Trim
+                _proxyAddress = Value.Trim
             End If
 
         End Set
@@ -81,11 +81,11 @@ Friend Class ProxySettings
     ''' <remarks>If the proxy server is not published in a Windows Domain, then this value can safely be set to "".</remarks>
     Public Property ProxyDomain() As String
         Get
-            Return format_ProxyDomain
+            Return _proxyDomain
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_ProxyDomain = Value.Trim
+                _proxyDomain = Value.Trim
             End If
 
         End Set
@@ -98,11 +98,11 @@ Friend Class ProxySettings
     ''' <remarks></remarks>
     Public Property ProxyPassword() As String
         Get
-            Return format_ProxyPassword
+            Return _proxyPassword
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_ProxyPassword = Value.Trim
+                _proxyPassword = Value.Trim
             End If
 
         End Set
@@ -115,11 +115,11 @@ Friend Class ProxySettings
     ''' <remarks>Contactyour system administrator to determine whether the proxy server requires a username and password for access.</remarks>
     Public Property ProxyID() As String
         Get
-            Return format_ProxyID
+            Return _proxyID
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_ProxyID = Value.Trim
+                _proxyID = Value.Trim
             End If
         End Set
     End Property
@@ -131,11 +131,11 @@ Friend Class ProxySettings
     ''' <remarks>When proxy control is enabled, the server passes all IP communication through the specified proxy server.  This is required for many company's whose internal networks are not visible to the external internet.</remarks>
     Public Property ProxyEnabled() As Boolean
         Get
-            Return format_Enabled
+            Return _proxyEnabled
         End Get
         Set(ByVal Value As Boolean)
             If Not IsNothing(Value) Then
-                format_Enabled = Value
+                _proxyEnabled = Value
             End If
         End Set
     End Property
@@ -446,43 +446,43 @@ Friend Module TransitHelpers
 
     End Function
 
-    Friend Sub SanitizeText(ByRef uspsString As String)
+    Friend Sub SanitizeText(ByRef text As String)
         'Cleans either user entry or response value of special chars
         'so that the relevant fields can be passed to the server or passed
         'back to the user in a response cleanly.
-        If Not IsNothing(uspsString) Then
+        If Not IsNothing(text) Then
             ' & becomes a space rather than vanishing, so the words it joined stay apart. For
             ' example, "A&B<c>" becomes "A Bc".
-            uspsString = uspsString.Replace("&", " ")
-            uspsString = uspsString.Replace("<", "")
-            uspsString = uspsString.Replace(">", "")
+            text = text.Replace("&", " ")
+            text = text.Replace("<", "")
+            text = text.Replace(">", "")
         End If
     End Sub
 
     ''' <exclude/>
-    Friend Sub SanitizeTextValue(ByRef ucDataString As String)
+    Friend Sub SanitizeTextValue(ByRef text As String)
         'Cleans either user entry or response value of special chars
         'so that the relevant fields can be passed to the server or passed
         'back to the user in a response cleanly.
-        If Not IsNothing(ucDataString) Then
-            ucDataString = ucDataString.Replace("&", " ")
-            ucDataString = ucDataString.Replace("<", "")
-            ucDataString = ucDataString.Replace(">", "")
+        If Not IsNothing(text) Then
+            text = text.Replace("&", " ")
+            text = text.Replace("<", "")
+            text = text.Replace(">", "")
         End If
 
     End Sub
 
-    Friend Sub EscapeXml(ByRef uspsDataString As String)
+    Friend Sub EscapeXml(ByRef text As String)
         'Encodes the XML special characters of a value
         'so that it can be placed in an XML request.
-        If Not IsNothing(uspsDataString) Then
+        If Not IsNothing(text) Then
             ' & must be replaced first. Doing it later would turn the &lt; and similar entities
             ' produced below into &amp;lt;.
-            uspsDataString = uspsDataString.Replace("&", "&amp;")
-            uspsDataString = uspsDataString.Replace("<", "&lt;")
-            uspsDataString = uspsDataString.Replace(">", "&gt;")
-            uspsDataString = uspsDataString.Replace("'", "&apos;")
-            uspsDataString = uspsDataString.Replace("""", "&quot;")
+            text = text.Replace("&", "&amp;")
+            text = text.Replace("<", "&lt;")
+            text = text.Replace(">", "&gt;")
+            text = text.Replace("'", "&apos;")
+            text = text.Replace("""", "&quot;")
 
         End If
 

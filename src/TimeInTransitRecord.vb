@@ -1,5 +1,4 @@
 Imports UPSTimeInTransitService
-
 ''' <summary>
 ''' Class which holds the ship from and consignee addresses and the shipment details for a time in transit request.
 ''' </summary>
@@ -7,21 +6,21 @@ Imports UPSTimeInTransitService
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual)> _
 Public Class TimeInTransitRecord
     ' Stores the ship from address
-    Private format_ShipFromInformation As _AddressBase = New _AddressBase
+    Private _shipFromInformation As _AddressBase = New _AddressBase
     ' Stores the consignee address
-    Private format_ConsigneeInformation As _ConsigneeData = New _ConsigneeData
+    Private _consigneeInformation As _ConsigneeData = New _ConsigneeData
     ' Scheduled pickup date
-    Private format_PickupDate As DateTime
-    Private format_DocumentsOnlyFlag As Boolean = False
-    Private format_PackageWeightDec As Decimal = 0.00
-    Private format_PackageWeightUnitOfMeasure As WeightUnitOfMeasures = WeightUnitOfMeasures.LBS
-    Private format_InvoiceLineTotalDec As Decimal = 0.00
-    Private format_InvoiceLineTotalCurrencyCode As CurrencyCodes = CurrencyCodes.USD
+    Private _pickupDate As DateTime
+    Private _documentsOnlyFlag As Boolean = False
+    Private _packageWeight As Decimal = 0.00
+    Private _packageWeightUnitOfMeasure As WeightUnitOfMeasures = WeightUnitOfMeasures.LBS
+    Private _invoiceLineTotal As Decimal = 0.00
+    Private _invoiceLineTotalCurrencyCode As CurrencyCodes = CurrencyCodes.USD
     ' Unset date value used to detect a pickup date that was never assigned
-    Private Shared ValidationDate As DateTime
+    Private Shared _unsetDate As DateTime
     '''<exclude/>
     Private maxListSize As Integer = 35
-    Private total_Packages As Integer = 1
+    Private _totalPackages As Integer = 1
 
     Public Sub New()
 
@@ -32,29 +31,29 @@ Public Class TimeInTransitRecord
 
         ' Normalization runs first, so every check below reads the values as NormalizeFields
         ' leaves them.
-        format_ConsigneeInformation.NormalizeFields()
-        format_ShipFromInformation.NormalizeFields()
+        _consigneeInformation.NormalizeFields()
+        _shipFromInformation.NormalizeFields()
         ' US postal codes are reduced to their five digit zip code
-        If format_ConsigneeInformation.CountryCode = "US" Then
+        If _consigneeInformation.CountryCode = "US" Then
             ' A postal code that does not start with five digits is left as it is. "12345-6789" is
             ' cut to "12345".
-            If TransitHelpers.IsValidZip5(format_ConsigneeInformation.PostalCode) Then
-                format_ConsigneeInformation.PostalCode = TransitHelpers.GetValidZip5(format_ConsigneeInformation.PostalCode)
+            If TransitHelpers.IsValidZip5(_consigneeInformation.PostalCode) Then
+                _consigneeInformation.PostalCode = TransitHelpers.GetValidZip5(_consigneeInformation.PostalCode)
 
             End If
         End If
-        If format_ShipFromInformation.CountryCode = "US" Then
-            If TransitHelpers.IsValidZip5(format_ShipFromInformation.PostalCode) Then
-                format_ShipFromInformation.PostalCode = TransitHelpers.GetValidZip5(format_ShipFromInformation.PostalCode)
+        If _shipFromInformation.CountryCode = "US" Then
+            If TransitHelpers.IsValidZip5(_shipFromInformation.PostalCode) Then
+                _shipFromInformation.PostalCode = TransitHelpers.GetValidZip5(_shipFromInformation.PostalCode)
 
             End If
         End If
         'Sets the pickup date to the current date when it was never set
 
-        If ValidationDate.ToShortDateString = format_PickupDate.ToShortDateString Then
-            ' ValidationDate is never assigned and holds the default DateTime. A pickup date on
+        If _unsetDate.ToShortDateString = _pickupDate.ToShortDateString Then
+            ' _unsetDate is never assigned and holds the default DateTime. A pickup date on
             ' that default day is replaced with Now, including the current time of day.
-            format_PickupDate = Now
+            _pickupDate = Now
         End If
 
         ' The limit is inclusive, so 150 passes. KGS weights are converted first, so 68 kg (149.6
@@ -65,29 +64,29 @@ Public Class TimeInTransitRecord
             ' validation fails here or below.
             Return False
         End If
-        If format_ShipFromInformation.CountryCode = "" Then
+        If _shipFromInformation.CountryCode = "" Then
             error_message = "INVALID SHIP FROM COUNTRY CODE"
             Return False
         End If
-        If format_ConsigneeInformation.CountryCode = "" Then
+        If _consigneeInformation.CountryCode = "" Then
             error_message = "INVALID CONSIGNEE COUNTRY CODE"
             Return False
         End If
-        If format_ConsigneeInformation.ResidentialAddressFlag = True Then
+        If _consigneeInformation.ResidentialAddressFlag = True Then
             ' residential flag only applies to US consignees
-            If Not format_ConsigneeInformation.CountryCode = "US" Then
-                format_ConsigneeInformation.ResidentialAddressFlag = False
+            If Not _consigneeInformation.CountryCode = "US" Then
+                _consigneeInformation.ResidentialAddressFlag = False
             End If
         End If
 
 
         ' drop TOWN when destination is in the US
-        If format_ConsigneeInformation.CountryCode = "US" Then
-            format_ConsigneeInformation.Town = ""
+        If _consigneeInformation.CountryCode = "US" Then
+            _consigneeInformation.Town = ""
         End If
         ' drop TOWN when origin is in the US
-        If format_ShipFromInformation.CountryCode = "US" Then
-            format_ShipFromInformation.Town = ""
+        If _shipFromInformation.CountryCode = "US" Then
+            _shipFromInformation.Town = ""
         End If
 
         Return True
@@ -121,12 +120,12 @@ Public Class TimeInTransitRecord
     ''' <remarks>Defaults to 1 if not set; values less than 1 are ignored</remarks>
     Public Property TotalPackagesInShipment() As Integer
         Get
-            Return total_Packages
+            Return _totalPackages
         End Get
         Set(ByVal Value As Integer)
             If Not IsNothing(Value) Then
                 If Value >= 1 Then
-                    total_Packages = Value
+                    _totalPackages = Value
 
                 End If
             End If
@@ -142,7 +141,7 @@ Public Class TimeInTransitRecord
     ''' <remarks></remarks>
     Public ReadOnly Property ConsigneeInformation() As _ConsigneeData
         Get
-            Return format_ConsigneeInformation
+            Return _consigneeInformation
         End Get
     End Property
 
@@ -155,7 +154,7 @@ Public Class TimeInTransitRecord
     ''' <remarks></remarks>
     Public ReadOnly Property ShipFromInformation() As _AddressBase
         Get
-            Return format_ShipFromInformation
+            Return _shipFromInformation
         End Get
     End Property
 
@@ -168,11 +167,11 @@ Public Class TimeInTransitRecord
     ''' </remarks>
     Public Property InvoiceLineTotalCurrencyCode() As CurrencyCodes
         Get
-            Return format_InvoiceLineTotalCurrencyCode
+            Return _invoiceLineTotalCurrencyCode
         End Get
         Set(ByVal Value As CurrencyCodes)
             If Not IsNothing(Value) Then
-                format_InvoiceLineTotalCurrencyCode = Value
+                _invoiceLineTotalCurrencyCode = Value
             End If
         End Set
     End Property
@@ -185,17 +184,17 @@ Public Class TimeInTransitRecord
     ''' <remarks></remarks>
     Public Property InvoiceLineTotal() As Double
         Get
-            Return format_InvoiceLineTotalDec
+            Return _invoiceLineTotal
 
         End Get
         Set(ByVal Value As Double)
             If IsNothing(Value) OrElse Value <= 0.00 Then
-                format_InvoiceLineTotalDec = Decimal.Zero
+                _invoiceLineTotal = Decimal.Zero
             Else
                 ' Decimal.Round uses banker's rounding, so 10.125 becomes 10.12 and 10.375 becomes
                 ' 10.38. CDec throws OverflowException for NaN, infinity or values beyond the
                 ' Decimal range.
-                Me.format_InvoiceLineTotalDec = Decimal.Round(CDec(Value), 2)
+                Me._invoiceLineTotal = Decimal.Round(CDec(Value), 2)
             End If
         End Set
     End Property
@@ -208,11 +207,11 @@ Public Class TimeInTransitRecord
     ''' <remarks></remarks>
     Public Property DocumentsOnlyFlag() As Boolean
         Get
-            Return format_DocumentsOnlyFlag
+            Return _documentsOnlyFlag
         End Get
         Set(ByVal Value As Boolean)
             If Not IsNothing(Value) Then
-                format_DocumentsOnlyFlag = Value
+                _documentsOnlyFlag = Value
             End If
         End Set
     End Property
@@ -225,16 +224,16 @@ Public Class TimeInTransitRecord
     ''' <remarks>The weight is in LBS or KGS depending on the value of ShipmentWeightUnitOfMeasure.</remarks>
     Public Property ShipmentWeight() As Double
         Get
-            Return format_PackageWeightDec
+            Return _packageWeight
 
         End Get
         Set(ByVal Value As Double)
             ' NaN fails the < test and reaches CDec, which throws OverflowException, as it does
             ' for values beyond the Decimal range.
             If IsNothing(Value) OrElse Value < 0.00 Then
-                format_PackageWeightDec = Decimal.Zero
+                _packageWeight = Decimal.Zero
             Else
-                Me.format_PackageWeightDec = CDec(Value)
+                Me._packageWeight = CDec(Value)
 
             End If
         End Set
@@ -248,43 +247,43 @@ Public Class TimeInTransitRecord
     ''' <returns>Decimal</returns>
     ''' <remarks></remarks>
     Friend Function GetShipmentWeightInPounds() As Decimal
-        If format_PackageWeightUnitOfMeasure = WeightUnitOfMeasures.KGS Then
+        If _packageWeightUnitOfMeasure = WeightUnitOfMeasures.KGS Then
             ' The conversion goes through Double with a factor of 2.2, so 10 kg gives 22 lbs. LBS
             ' values are returned unchanged.
-            Return CDec(CDbl(format_PackageWeightDec) * 2.2)
+            Return CDec(CDbl(_packageWeight) * 2.2)
         End If
-        Return format_PackageWeightDec
+        Return _packageWeight
     End Function
 
     Public Property ShipmentWeightUnitOfMeasure() As WeightUnitOfMeasures
         Get
-            Return format_PackageWeightUnitOfMeasure
+            Return _packageWeightUnitOfMeasure
         End Get
         Set(ByVal Value As WeightUnitOfMeasures)
             If Not IsNothing(Value) Then
-                format_PackageWeightUnitOfMeasure = Value
+                _packageWeightUnitOfMeasure = Value
             End If
         End Set
     End Property
 
     Public Property PickupDate() As System.DateTime
         Get
-            Return format_PickupDate
+            Return _pickupDate
         End Get
         Set(ByVal Value As System.DateTime)
             If Not IsNothing(Value) Then
-                format_PickupDate = Value
+                _pickupDate = Value
             End If
         End Set
     End Property
 
     Friend Function GetPickupDateString() As String
         Dim FormattedPickupDate As String = ""
-        FormattedPickupDate = format_PickupDate.Year.ToString
+        FormattedPickupDate = _pickupDate.Year.ToString
         ' Month and day are zero-padded to two digits, giving yyyyMMdd. For example, month 3 and
         ' day 7 end in "0307". The year is not padded.
-        FormattedPickupDate += format_PickupDate.Month.ToString.PadLeft(2, CType("0", Char))
-        FormattedPickupDate += format_PickupDate.Day.ToString.PadLeft(2, CType("0", Char))
+        FormattedPickupDate += _pickupDate.Month.ToString.PadLeft(2, CType("0", Char))
+        FormattedPickupDate += _pickupDate.Day.ToString.PadLeft(2, CType("0", Char))
         Return FormattedPickupDate
 
     End Function

@@ -1,5 +1,4 @@
 Imports UPSTimeInTransitService
-
 ''' <summary>
 ''' Class that stores the result of the Time in Transit Request
 ''' </summary>
@@ -168,30 +167,30 @@ Imports UPSTimeInTransitService
     ''' <remarks>If the code is not a known code, then "" is returned.</remarks>
     Public ReadOnly Property AutoDutyDescription() As String
         Get
-            Dim format_AutoDutyDesc As String = ""
+            Dim description As String = ""
             ' Only the exact two-character codes below are known. Values such as "1" or " 01" give
             ' an empty description.
             Select Case _autoDutyCode
                 Case "01"
-                    format_AutoDutyDesc = "DUTIABLE"
+                    description = "DUTIABLE"
                 Case "02"
-                    format_AutoDutyDesc = "NON-DUTIABLE"
+                    description = "NON-DUTIABLE"
                 Case "03"
-                    format_AutoDutyDesc = "LOW-VALUE"
+                    description = "LOW-VALUE"
                 Case "04"
-                    format_AutoDutyDesc = "COURIER REMISSION"
+                    description = "COURIER REMISSION"
                 Case "05"
-                    format_AutoDutyDesc = "GIFT"
+                    description = "GIFT"
                 Case "06"
-                    format_AutoDutyDesc = "MILITARY"
+                    description = "MILITARY"
                 Case "07"
-                    format_AutoDutyDesc = "EXCEPTION"
+                    description = "EXCEPTION"
                 Case "08"
-                    format_AutoDutyDesc = "LINE RELEASE"
+                    description = "LINE RELEASE"
                 Case "09"
-                    format_AutoDutyDesc = "SECTION 321 LOW VALUE"
+                    description = "SECTION 321 LOW VALUE"
             End Select
-            Return format_AutoDutyDesc
+            Return description
 
         End Get
     End Property

@@ -4,27 +4,27 @@
 ''' <remarks></remarks>
 Friend Class UpsCredentials
     'UPS User ID
-    Private format_UPSUserID As String = ""
+    Private _upsUserID As String = ""
     'UPS Access License Number
-    Private format_UPSAccessLicenseNumber As String = ""
+    Private _upsAccessLicenseNumber As String = ""
     'UPS Password
-    Private format_UPSPassword As String = ""
+    Private _upsPassword As String = ""
     'Escapes the license elements for XML and checks that none of them is empty
     Friend Function ValidateCredentials(ByRef error_message As String) As Boolean
 
         ' The fields are escaped in place, so after this call the three properties return the
         ' XML-escaped form. For example, a password containing & reads back with &amp;.
-        TransitHelpers.EscapeXml(format_UPSUserID)
-        TransitHelpers.EscapeXml(format_UPSPassword)
-        TransitHelpers.EscapeXml(format_UPSAccessLicenseNumber)
+        TransitHelpers.EscapeXml(_upsUserID)
+        TransitHelpers.EscapeXml(_upsPassword)
+        TransitHelpers.EscapeXml(_upsAccessLicenseNumber)
 
         ' Checks run in this order and only the first empty value is reported. error_message is
         ' left untouched when all three values are present.
-        If format_UPSUserID = "" Then
+        If _upsUserID = "" Then
             error_message = "INVALID UPS USER ID IN LICENSE OBJECT"
-        ElseIf format_UPSAccessLicenseNumber = "" Then
+        ElseIf _upsAccessLicenseNumber = "" Then
             error_message = "INVALID UPS ACCESS LICENSE NUMBER IN LICENSE OBJECT"
-        ElseIf format_UPSPassword = "" Then
+        ElseIf _upsPassword = "" Then
             error_message = "INVALID UPS PASSWORD IN LICENSE OBJECT"
         Else
             Return True
@@ -34,13 +34,13 @@ Friend Class UpsCredentials
     End Function
     Public Property UPSPassword() As String
         Get
-            Return format_UPSPassword
+            Return _upsPassword
         End Get
         Set(ByVal Value As String)
             ' Nothing is ignored and the previous value is kept. Other values are stored trimmed,
             ' so a value of spaces only fails validation as empty.
             If Not IsNothing(Value) Then
-                format_UPSPassword = Value.Trim
+                _upsPassword = Value.Trim
             End If
         End Set
     End Property
@@ -52,11 +52,11 @@ Friend Class UpsCredentials
     ''' <remarks>To properly create a UPS Access License Number, a shipping account must be created with UPS.</remarks>
     Public Property UPSAccessLicenseNumber() As String
         Get
-            Return format_UPSAccessLicenseNumber
+            Return _upsAccessLicenseNumber
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_UPSAccessLicenseNumber = Value.Trim
+                _upsAccessLicenseNumber = Value.Trim
             End If
         End Set
     End Property
@@ -68,11 +68,11 @@ Friend Class UpsCredentials
     ''' <remarks>To properly create a UPS Access License Number, a shipping account must be created with UPS.  Then access should be requested to the UPS Online Tool sites.</remarks>
     Public Property UPSUserID() As String
         Get
-            Return format_UPSUserID
+            Return _upsUserID
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_UPSUserID = Value.Trim
+                _upsUserID = Value.Trim
             End If
         End Set
     End Property
@@ -80,21 +80,21 @@ End Class
 'Encapsulates the request and the response of a single XML transaction
 Friend Class XmlTransaction
     'Hold the error string
-    Private format_TransactionErrorMessage As String = ""
+    Private _transactionErrorMessage As String = ""
     'Shows that the transaction has failed
-    Private format_IsError As Boolean = False
+    Private _isError As Boolean = False
     'XML Response for the specific transaction
-    Private format_XMLResponse As Xml.XmlDocument = New Xml.XmlDocument()
+    Private _xmlResponse As Xml.XmlDocument = New Xml.XmlDocument()
     'Captures the error code for the transaction
-    Private format_TransactionErrorCode As String = ""
+    Private _transactionErrorCode As String = ""
 
     Public Property TransactionErrorCode() As String
         Get
-            Return format_TransactionErrorCode
+            Return _transactionErrorCode
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
-                format_TransactionErrorCode = Value.Trim
+                _transactionErrorCode = Value.Trim
             End If
         End Set
     End Property
@@ -106,13 +106,13 @@ Friend Class XmlTransaction
     ''' <remarks>Uses ToUpper() method of class System.String to convert the value set to all uppercase.</remarks>
     Public Property TransactionErrorMessage() As String
         Get
-            Return format_TransactionErrorMessage
+            Return _transactionErrorMessage
         End Get
         Set(ByVal Value As String)
             If Not IsNothing(Value) Then
                 ' Stored trimmed and upper-cased, so callers comparing against a message must use
                 ' the upper-case text.
-                format_TransactionErrorMessage = Value.Trim.ToUpper
+                _transactionErrorMessage = Value.Trim.ToUpper
             End If
         End Set
     End Property
@@ -124,13 +124,13 @@ Friend Class XmlTransaction
     ''' <remarks></remarks>
     Public Property XMLResponse() As Xml.XmlDocument
         Get
-            Return format_XMLResponse
+            Return _xmlResponse
         End Get
         Set(ByVal Value As System.Xml.XmlDocument)
             ' Nothing is ignored, so XMLResponse never returns Nothing and the send routines can
             ' load into it directly.
             If Not IsNothing(Value) Then
-                format_XMLResponse = Value
+                _xmlResponse = Value
             End If
         End Set
     End Property
@@ -142,25 +142,25 @@ Friend Class XmlTransaction
     ''' <remarks>When set to true, a developer should capture a descriptive error reason in the TransactionErrorMessage property.</remarks>
     Public Property IsError() As Boolean
         Get
-            Return format_IsError
+            Return _isError
         End Get
         Set(ByVal Value As Boolean)
             If Not IsNothing(Value) Then
-                format_IsError = Value
+                _isError = Value
             End If
         End Set
     End Property
     'Gets or sets XML Stringbuilder used to build the XML request
     Public Property RequestBuilder() As System.Text.StringBuilder
         Get
-            Return format_SB
+            Return _requestBuilder
         End Get
         Set(ByVal Value As System.Text.StringBuilder)
             ' Unlike the other setters this one accepts Nothing. A later send then fails inside
             ' its Try block and marks the transaction as an error.
-            format_SB = Value
+            _requestBuilder = Value
         End Set
     End Property
     'Hold XML Stringbuilder that contains the XML Document to send
-    Private format_SB As System.Text.StringBuilder = New System.Text.StringBuilder()
+    Private _requestBuilder As System.Text.StringBuilder = New System.Text.StringBuilder()
 End Class

@@ -315,59 +315,59 @@ Finish:
             '*SERVICES
             Dim objNodeList As XmlNodeList
             objNodeList = transaction.XMLResponse.SelectNodes("//TimeInTransitResponse/TransitResponse/ServiceSummary")
-            Dim objNode2 As XmlNode
+            Dim objServiceNode As XmlNode
             Dim strCode As String
-            For Each objNode2 In objNodeList
-                strCode = objNode2.SelectSingleNode("./Service/Code").InnerText.Trim.ToUpper
+            For Each objServiceNode In objNodeList
+                strCode = objServiceNode.SelectSingleNode("./Service/Code").InnerText.Trim.ToUpper
                 ' Several codes map to the same Services value, so a response listing two of them
                 ' adds the same key twice; codes not listed here are skipped and get no entry.
                 Select Case strCode
                     Case "1DMS"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEamSaturday, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEamSaturday, Me.ExtractServiceDetail(objServiceNode))
                     Case "1DAS"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirSaturday, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirSaturday, Me.ExtractServiceDetail(objServiceNode))
                     Case "1DM"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEAM, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEAM, Me.ExtractServiceDetail(objServiceNode))
                     Case "1DA"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAir, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAir, Me.ExtractServiceDetail(objServiceNode))
                     Case "1DP"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirSaver, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirSaver, Me.ExtractServiceDetail(objServiceNode))
                     Case "2DM"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAirEAM, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAirEAM, Me.ExtractServiceDetail(objServiceNode))
                     Case "2DA", "02"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAir, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAir, Me.ExtractServiceDetail(objServiceNode))
                     Case "2DAS"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAirSaturday, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.SecondDayAirSaturday, Me.ExtractServiceDetail(objServiceNode))
                     Case "3DS", "33"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.ThreeDaySelect, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.ThreeDaySelect, Me.ExtractServiceDetail(objServiceNode))
                     Case "GND"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.Ground, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.Ground, Me.ExtractServiceDetail(objServiceNode))
                     ' Code "01" maps to NextDayAir for a Puerto Rico consignee and to
                     ' WorldWideExpress otherwise; "21" below follows the same pattern.
                     Case "01"
                         If isPuertoRico = True Then
-                            response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAir, Me.ExtractServiceDetail(objNode2))
+                            response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAir, Me.ExtractServiceDetail(objServiceNode))
                         Else
-                            response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpress, Me.ExtractServiceDetail(objNode2))
+                            response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpress, Me.ExtractServiceDetail(objServiceNode))
                         End If
                     Case "03", "08", "25"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.Standard, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.Standard, Me.ExtractServiceDetail(objServiceNode))
                     Case "05", "19"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpedited, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpedited, Me.ExtractServiceDetail(objServiceNode))
                     Case "06", "09"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpress, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.WorldWideExpress, Me.ExtractServiceDetail(objServiceNode))
                     Case "10", "24"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.Express, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.Express, Me.ExtractServiceDetail(objServiceNode))
                     Case "18", "20", "26"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.ExpressSaver, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.ExpressSaver, Me.ExtractServiceDetail(objServiceNode))
                     Case "21"
                         If isPuertoRico = True Then
-                            response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEAM, Me.ExtractServiceDetail(objNode2))
+                            response._serviceDetails.Add(TimeInTransitResponse.Services.NextDayAirEAM, Me.ExtractServiceDetail(objServiceNode))
                         Else
-                            response._serviceDetails.Add(TimeInTransitResponse.Services.WorlWideExpressPlus, Me.ExtractServiceDetail(objNode2))
+                            response._serviceDetails.Add(TimeInTransitResponse.Services.WorlWideExpressPlus, Me.ExtractServiceDetail(objServiceNode))
                         End If
                     Case "22", "23"
-                        response._serviceDetails.Add(TimeInTransitResponse.Services.ExpressPlus, Me.ExtractServiceDetail(objNode2))
+                        response._serviceDetails.Add(TimeInTransitResponse.Services.ExpressPlus, Me.ExtractServiceDetail(objServiceNode))
                 End Select
             Next
 

@@ -129,7 +129,7 @@ Public Class UPSTimeInTransitService
         ZMK
     End Enum
 
-    Private m_objreadBaseline As UpsCredentials
+    Private m_Credentials As UpsCredentials
     Private Validate As LicenseManager
     Private objTNTService As TimeInTransitXmlProcessor
     Private m_Version As String
@@ -139,7 +139,7 @@ Public Class UPSTimeInTransitService
     ''' live in shared TransitHelpers fields.
     ''' </summary>
     Public Sub New()
-        m_objreadBaseline = New UpsCredentials
+        m_Credentials = New UpsCredentials
         Validate = New LicenseManager(ADDITION, REGISTRY_PATH)
         objTNTService = New TimeInTransitXmlProcessor
         m_Version = TransitHelpers.GetAssemblyVersion
@@ -147,7 +147,7 @@ Public Class UPSTimeInTransitService
 
     Public Function TimeInTransitRequest(ByVal TNTRecord As TimeInTransitRecord) As TimeInTransitResponse
         ' The license manager travels with every request so the request path can consult it.
-        Return objTNTService.GetTimeInTransit(m_objreadBaseline, TNTRecord, Validate)
+        Return objTNTService.GetTimeInTransit(m_Credentials, TNTRecord, Validate)
     End Function
 
     Public ReadOnly Property Version() As String
@@ -244,26 +244,26 @@ Public Class UPSTimeInTransitService
     ''' </summary>
     Public Property UPSPassword() As String
         Set(ByVal Value As String)
-            m_objreadBaseline.UPSPassword = Value
+            m_Credentials.UPSPassword = Value
         End Set
         Get
-            Return m_objreadBaseline.UPSPassword
+            Return m_Credentials.UPSPassword
         End Get
     End Property
     Public Property UPSUserID() As String
         Set(ByVal Value As String)
-            m_objreadBaseline.UPSUserID = Value
+            m_Credentials.UPSUserID = Value
         End Set
         Get
-            Return m_objreadBaseline.UPSUserID
+            Return m_Credentials.UPSUserID
         End Get
     End Property
     Public Property UPSAccessLicenseNumber() As String
         Set(ByVal Value As String)
-            m_objreadBaseline.UPSAccessLicenseNumber = Value
+            m_Credentials.UPSAccessLicenseNumber = Value
         End Set
         Get
-            Return m_objreadBaseline.UPSAccessLicenseNumber
+            Return m_Credentials.UPSAccessLicenseNumber
         End Get
     End Property
 
