@@ -1,4 +1,3 @@
-Imports UPSTimeInTransitService
 ''' <summary>
 ''' Class which holds the ship from and consignee addresses and the shipment details for a time in transit request.
 ''' </summary>
@@ -282,8 +281,8 @@ Public Class TimeInTransitRecord
         FormattedPickupDate = _pickupDate.Year.ToString
         ' Month and day are zero-padded to two digits, giving yyyyMMdd. For example, month 3 and
         ' day 7 end in "0307". The year is not padded.
-        FormattedPickupDate += _pickupDate.Month.ToString.PadLeft(2, CType("0", Char))
-        FormattedPickupDate += _pickupDate.Day.ToString.PadLeft(2, CType("0", Char))
+        FormattedPickupDate += _pickupDate.Month.ToString.PadLeft(2, "0"c)
+        FormattedPickupDate += _pickupDate.Day.ToString.PadLeft(2, "0"c)
         Return FormattedPickupDate
 
     End Function

@@ -1,4 +1,3 @@
-Imports UPSTimeInTransitService
 ''' <summary>
 ''' Class that stores the result of the Time in Transit Request
 ''' </summary>
